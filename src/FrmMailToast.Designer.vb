@@ -30,6 +30,7 @@ Partial Class FrmMailToast
         Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
         Me.ClientSize = New System.Drawing.Size(547, 361)
         Me.Name = "FrmMailToast"
+        Me.ShowInTaskbar = False
         Me.Text = "FrmMailToast"
         Me.ResumeLayout(False)
 
