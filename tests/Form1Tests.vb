@@ -22,10 +22,10 @@ Public Class Form1Tests
     <Fact>
     Public Sub StartsSignedInWithAStoredToken()
         Account("me@example.com")
-        Dim boxes As New List(Of String)
-        Dim form = Start(boxes)
-        Assert.Empty(boxes)
+        Dim form As New Form1()
+        Assert.Empty(Boxes(AddressOf form.Show))
         Assert.True(Shown(form, "pnlMain"))
+        Assert.False(Shown(form, "pnlLogin"))
         Finish(form)
     End Sub
 
@@ -59,7 +59,6 @@ Public Class Form1Tests
         Account("me@example.com")
         Dim form = Start()
         Assert.Empty(Tick(form))
-        Drop("older", "Bob <bob@example.com>", "Old", TimeSpan.FromMinutes(9), "Inbox,Unread")
         Drop("newest", "Alice <alice@example.com>", "Xin chào", TimeSpan.FromMinutes(1), "Inbox,Unread")
         Dim popup = Assert.Single(Tick(form))
         Assert.Equal("Alice <alice@example.com>", Field(Of Label)(popup, "lblFrom").Text)

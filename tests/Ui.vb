@@ -72,10 +72,9 @@ Public Module Ui
     End Function
 
     ''' <summary>Shows the main window as the program starts it.</summary>
-    Public Function Start(Optional boxesSeen As List(Of String) = Nothing) As Form1
+    Public Function Start() As Form1
         Dim form As New Form1()
-        Dim seen = Boxes(AddressOf form.Show)
-        boxesSeen?.AddRange(seen)
+        Boxes(AddressOf form.Show)
         Return form
     End Function
 
