@@ -284,14 +284,14 @@ Public Class Form1
             ' While the same message stays newest and unread, no pop-up is repeated every 30
             ' seconds.
             If messageId = lastMessageId Then Exit Sub
-            ' Recorded before the details are fetched. If the fetch below fails, this message is
-            ' not shown on later ticks.
-            lastMessageId = messageId
 
             Dim getRequest = service.Users.Messages.Get("me", messageId)
             ' Metadata returns headers without the body, which is all the pop-up needs.
             getRequest.Format = UsersResource.MessagesResource.GetRequest.FormatEnum.Metadata
             Dim detail = getRequest.Execute()
+            ' Recorded once the details are fetched. If the fetch fails, the next tick tries this
+            ' message again.
+            lastMessageId = messageId
 
             Dim fromMail As String = ""
             Dim subject As String = ""
@@ -313,7 +313,8 @@ Public Class Form1
             frm.SetMailInfo(fromMail, subject, messageId)
             frm.Show()
 
-        Catch
+        Catch ex As Exception
+            notify.ShowBalloonTip(2000, "Lỗi kiểm tra Gmail", ex.Message, ToolTipIcon.Error)
         End Try
     End Sub
 
@@ -350,6 +351,7 @@ Public Class Form1
             End If
 
             ' Khởi động lại ứng dụng
+            notify.Visible = False
             Application.Restart()
         Catch ex As Exception
             MessageBox.Show(ex.Message, "Lỗi đổi tài khoản")
@@ -399,7 +401,9 @@ Public Class Form1
 
         If regKey Is Nothing Then Return False
 
-        Return regKey.GetValue("GmailNotification") IsNot Nothing
+        Dim enabled As Boolean = regKey.GetValue("GmailNotification") IsNot Nothing
+        regKey.Close()
+        Return enabled
     End Function
 
     Private Sub EnableStartup()

@@ -186,7 +186,10 @@ Public Class FrmMailToast
 
         path.CloseFigure()
 
+        Dim oldRegion = Region
         Region = New Region(path)
+        If oldRegion IsNot Nothing Then oldRegion.Dispose()
+        path.Dispose()
 
     End Sub
 

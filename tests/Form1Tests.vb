@@ -1,3 +1,6 @@
+Imports System.Net.Http
+Imports Google.Apis.Gmail.v1
+Imports Google.Apis.Http
 Imports Microsoft.Win32
 Imports thongbao_gmail
 
@@ -67,6 +70,31 @@ Public Class Form1Tests
         Assert.Empty(Tick(form))
         Finish(form)
     End Sub
+
+    <Fact>
+    Public Sub AFailedFetchShowsItsErrorAndTheMailPopsUpOnTheNextTick()
+        Account("me@example.com")
+        Dim form = Start()
+        Dim offline As New Offline()
+        Field(Of GmailService)(form, "service").HttpClient.MessageHandler.AddExecuteInterceptor(offline)
+        Drop("newest", "Alice <alice@example.com>", "Xin chào", TimeSpan.FromMinutes(1), "Inbox,Unread")
+        Assert.Empty(Tick(form))
+        Dim balloon = Application.OpenForms.Cast(Of Form)().Single(Function(f) f.GetType().Name = "BalloonWindow")
+        Assert.Equal("Lỗi kiểm tra Gmail: Mất kết nối", Field(Of String)(balloon, "title") & ": " & Field(Of String)(balloon, "text"))
+        offline.Down = False
+        Assert.Equal("newest", Assert.Single(Tick(form)).MailId)
+        Finish(form)
+    End Sub
+
+    ''' <summary>Fails the fetch of a message's details, as a dropped connection does.</summary>
+    Private Class Offline
+        Implements IHttpExecuteInterceptor
+        Public Down As Boolean = True
+        Public Function InterceptAsync(request As HttpRequestMessage, cancellationToken As Threading.CancellationToken) As Task Implements IHttpExecuteInterceptor.InterceptAsync
+            If Down AndAlso request.RequestUri.AbsolutePath.Contains("/messages/") Then Throw New HttpRequestException("Mất kết nối")
+            Return Task.FromResult(0)
+        End Function
+    End Class
 
     <Fact>
     Public Sub ReadOrOlderMailOpensNoPopup()
