@@ -11,7 +11,7 @@ Public Class FrmMailToast
     Private lblTitle As New Label()
     Private lblFrom As New Label()
     Private lblSubject As New Label()
-    Private lblTime As New Label()
+    Private lblHint As New Label()
 
     Private btnClose As New Label()
 
@@ -88,28 +88,28 @@ Public Class FrmMailToast
         lblSubject.Width = 350
         lblSubject.Height = 38
 
-        lblTime.Text = "Click để mở Gmail"
-        lblTime.Font = New Font("Segoe UI", 8, FontStyle.Italic)
-        lblTime.ForeColor = Color.FromArgb(120, 120, 120)
-        lblTime.BackColor = Color.Transparent
+        lblHint.Text = "Click để mở Gmail"
+        lblHint.Font = New Font("Segoe UI", 8, FontStyle.Italic)
+        lblHint.ForeColor = Color.FromArgb(120, 120, 120)
+        lblHint.BackColor = Color.Transparent
 
-        lblTime.Left = 25
-        lblTime.Top = 120
-        lblTime.Width = 300
-        lblTime.Height = 20
+        lblHint.Left = 25
+        lblHint.Top = 120
+        lblHint.Width = 300
+        lblHint.Height = 20
 
         Controls.Add(lblTitle)
         Controls.Add(btnClose)
         Controls.Add(lblFrom)
         Controls.Add(lblSubject)
-        Controls.Add(lblTime)
+        Controls.Add(lblHint)
 
         ' The labels cover most of the form, so each forwards its click, or clicks on text would
         ' not open the mail.
         AddHandler lblTitle.Click, AddressOf OpenMail
         AddHandler lblFrom.Click, AddressOf OpenMail
         AddHandler lblSubject.Click, AddressOf OpenMail
-        AddHandler lblTime.Click, AddressOf OpenMail
+        AddHandler lblHint.Click, AddressOf OpenMail
 
         ' Raises opacity by 0.08 every 30 ms. It reaches full after about 13 ticks, roughly 400
         ' ms.
